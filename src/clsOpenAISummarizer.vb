@@ -16,6 +16,10 @@ Public Class clsOpenAISummarizer
     ''' </summary>
     Private apiKey As String = ""
     ''' <summary>
+    ''' The base address that every request URL starts with, and set only by the constructor.
+    ''' </summary>
+    Private apiBaseUrl As String = "https://api.openai.com/v1"
+    ''' <summary>
     ''' Holds the id from the most recent upload, so a caller can pass it to
     ''' AskFollowUpWithResponses. A cache hit does not change it, so it keeps the earlier id, or ""
     ''' if nothing was uploaded yet.
@@ -34,8 +38,9 @@ Public Class clsOpenAISummarizer
     ''' </summary>
     Private maxFileSize As Long = 5242880
 
-    Public Sub New(_apiKey As String)
+    Public Sub New(_apiKey As String, Optional _apiBaseUrl As String = "https://api.openai.com/v1")
         apiKey = _apiKey
+        apiBaseUrl = _apiBaseUrl
     End Sub
 
     Private Function GetMimeType(filePath As String) As String
@@ -63,7 +68,7 @@ Public Class clsOpenAISummarizer
         Dim boundary = "------------------------" & DateTime.Now.Ticks.ToString("x")
 
         ' Create the request
-        Dim request = DirectCast(WebRequest.Create("https://api.openai.com/v1/files"), HttpWebRequest)
+        Dim request = DirectCast(WebRequest.Create(apiBaseUrl & "/files"), HttpWebRequest)
         request.Method = "POST"
         request.ContentType = "multipart/form-data; boundary=" & boundary
         request.Headers.Add("Authorization", "Bearer " & apiKey)
@@ -131,7 +136,7 @@ Public Class clsOpenAISummarizer
     ''' not used. An error status surfaces as a WebException from GetResponse.
     ''' </summary>
     Private Sub AddMessageToThread(threadId As String, fileId As String)
-        Dim request = DirectCast(WebRequest.Create($"https://api.openai.com/v1/threads/{threadId}/messages"), HttpWebRequest)
+        Dim request = DirectCast(WebRequest.Create($"{apiBaseUrl}/threads/{threadId}/messages"), HttpWebRequest)
         request.Method = "POST"
         request.ContentType = "application/json"
         request.Headers.Add("Authorization", "Bearer " & apiKey)
@@ -156,7 +161,7 @@ $"{{  ""role"": ""user"",   ""content"": [{{ ""type"": ""text"", ""text"": ""Ple
     ''' WaitForRunToComplete polls.
     ''' </summary>
     Private Function RunThread(threadId As String) As String
-        Dim request = DirectCast(WebRequest.Create($"https://api.openai.com/v1/threads/{threadId}/runs"), HttpWebRequest)
+        Dim request = DirectCast(WebRequest.Create($"{apiBaseUrl}/threads/{threadId}/runs"), HttpWebRequest)
         request.Method = "POST"
         request.ContentType = "application/json"
         request.Headers.Add("Authorization", "Bearer " & apiKey)
@@ -183,7 +188,7 @@ $"{{  ""role"": ""user"",   ""content"": [{{ ""type"": ""text"", ""text"": ""Ple
     ''' </summary>
     Private Sub WaitForRunToComplete(threadId As String, runId As String)
         Dim status = ""
-        Dim url = $"https://api.openai.com/v1/threads/{threadId}/runs/{runId}"
+        Dim url = $"{apiBaseUrl}/threads/{threadId}/runs/{runId}"
 
         Do
             Threading.Thread.Sleep(2000)
@@ -212,7 +217,7 @@ $"{{  ""role"": ""user"",   ""content"": [{{ ""type"": ""text"", ""text"": ""Ple
     ''' throwing.
     ''' </summary>
     Private Function GetThreadResponse(threadId As String) As String
-        Dim request = DirectCast(WebRequest.Create($"https://api.openai.com/v1/threads/{threadId}/messages"), HttpWebRequest)
+        Dim request = DirectCast(WebRequest.Create($"{apiBaseUrl}/threads/{threadId}/messages"), HttpWebRequest)
         request.Method = "GET"
         request.Headers.Add("Authorization", "Bearer " & apiKey)
 
@@ -279,7 +284,7 @@ $"{{  ""role"": ""user"",   ""content"": [{{ ""type"": ""text"", ""text"": ""Ple
 
             ' The body is read whatever the status, so an error's message text can go into the
             ' exception below.
-            Dim resp = Await client.PostAsync("https://api.openai.com/v1/responses", httpContent).ConfigureAwait(False)
+            Dim resp = Await client.PostAsync(apiBaseUrl & "/responses", httpContent).ConfigureAwait(False)
             Dim raw = Await resp.Content.ReadAsStringAsync().ConfigureAwait(False)
 
             If Not resp.IsSuccessStatusCode Then
@@ -387,7 +392,7 @@ $"{{  ""role"": ""user"",   ""content"": [{{ ""type"": ""text"", ""text"": ""Ple
             Dim body As String = payload.ToString()
             Dim httpContent = New System.Net.Http.StringContent(body, System.Text.Encoding.UTF8, "application/json")
 
-            Dim resp = Await client.PostAsync("https://api.openai.com/v1/responses", httpContent).ConfigureAwait(False)
+            Dim resp = Await client.PostAsync(apiBaseUrl & "/responses", httpContent).ConfigureAwait(False)
             Dim raw = Await resp.Content.ReadAsStringAsync().ConfigureAwait(False)
             If Not resp.IsSuccessStatusCode Then
                 Throw New Exception($"OpenAI error {(CInt(resp.StatusCode))}: {raw}")
