@@ -6,9 +6,9 @@ Module Program
 
     Function Main(args As String()) As Integer
         Try
+            Dim apiKey = Environment.GetEnvironmentVariable("OPENAI_API_KEY")
             Dim baseUrl = Environment.GetEnvironmentVariable("OPENAI_BASE_URL")
-            Dim summarizer As New clsOpenAISummarizer(Environment.GetEnvironmentVariable("OPENAI_API_KEY"),
-                                                      If(String.IsNullOrEmpty(baseUrl), "https://api.openai.com/v1", baseUrl))
+            Dim summarizer = If(String.IsNullOrEmpty(baseUrl), New clsOpenAISummarizer(apiKey), New clsOpenAISummarizer(apiKey, baseUrl))
             Dim summary = summarizer.SummarizeFileViaFilesAPI(args(0), "", False).GetAwaiter().GetResult()
             Console.WriteLine("Summary: " & summary)
             Console.WriteLine("Answer: " & summarizer.AskFollowUpWithResponses(summarizer._fileId, args(1), summary).GetAwaiter().GetResult())

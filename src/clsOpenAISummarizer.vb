@@ -18,7 +18,7 @@ Public Class clsOpenAISummarizer
     ''' <summary>
     ''' The base address that every request URL starts with, and set only by the constructor.
     ''' </summary>
-    Private apiBaseUrl As String = "https://api.openai.com/v1"
+    Private apiBaseUrl As String
     ''' <summary>
     ''' Holds the id from the most recent upload, so a caller can pass it to
     ''' AskFollowUpWithResponses. A cache hit does not change it, so it keeps the earlier id, or ""
