@@ -21,8 +21,8 @@ Public Class clsOpenAISummarizer
     Private apiBaseUrl As String
     ''' <summary>
     ''' Holds the id from the most recent upload, so a caller can pass it to
-    ''' AskFollowUpWithResponses. A cache hit does not change it, so it keeps the earlier id, or ""
-    ''' if nothing was uploaded yet.
+    ''' AskFollowUpWithResponses. A cache hit sets it to the id that the cached path was uploaded
+    ''' under.
     ''' </summary>
     Public _fileId As String = ""
     ''' <summary>
@@ -418,6 +418,10 @@ $"{{  ""role"": ""user"",   ""content"": [{{ ""type"": ""text"", ""text"": ""Ple
     ''' successful summary. Different spellings of the same file are separate keys.
     ''' </summary>
     Public Shared SummariesDictionary As Dictionary(Of String, String)
+    ''' <summary>
+    ''' The upload id of each path in SummariesDictionary, so a cache hit can restore _fileId.
+    ''' </summary>
+    Private Shared FileIdsDictionary As New Dictionary(Of String, String)
 
     ''' <summary>
     ''' Builds the prompt, enforces the size limit and runs a cost estimate. It then returns a
@@ -452,7 +456,10 @@ $"{{  ""role"": ""user"",   ""content"": [{{ ""type"": ""text"", ""text"": ""Ple
         ' The cache is checked after the prompt is built but ignores it. A second call for the
         ' same path returns the first summary even if customPrompt or asHtml differ.
         If Not IsNothing(SummariesDictionary) Then
-            If SummariesDictionary.ContainsKey(pdfPath) Then Return SummariesDictionary(pdfPath)
+            If SummariesDictionary.ContainsKey(pdfPath) Then
+                FileIdsDictionary.TryGetValue(pdfPath, _fileId)
+                Return SummariesDictionary(pdfPath)
+            End If
         End If
         ' Only the upload step is used here; the Responses call references the file by id instead
         ' of sending the bytes again.
@@ -467,6 +474,7 @@ $"{{  ""role"": ""user"",   ""content"": [{{ ""type"": ""text"", ""text"": ""Ple
         ' Uses Add, which throws if the key already exists. It is reached only after the cache
         ' check found no entry for the path.
         SummariesDictionary.Add(pdfPath, summary)
+        FileIdsDictionary(pdfPath) = fileId
         Return summary
     End Function
 

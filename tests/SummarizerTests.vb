@@ -24,8 +24,9 @@ Public Class SummarizerTests
         Assert.StartsWith("file-", summarizer._fileId)
 
         Dim second As New clsOpenAISummarizer("test-key", BaseUrl)
+        Await second.SummarizeFileViaFilesAPI(WriteReport(), "", False)
         Assert.Equal(summary, Await second.SummarizeFileViaFilesAPI(path, "", False))
-        Assert.Equal("", second._fileId)
+        Assert.Equal(summarizer._fileId, second._fileId)
     End Function
 
     <Fact>
