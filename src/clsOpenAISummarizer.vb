@@ -451,7 +451,7 @@ $"{{  ""role"": ""user"",   ""content"": [{{ ""type"": ""text"", ""text"": ""Ple
                  pdfPath,
                  model,
                  estimator.EstimateTokensFromText(customPrompt),
-                 estimator.EstimateTokensFromText(CStr(200)))
+                 estimator.EstimateTokensFromText("200"))
 
         ' The cache is checked after the prompt is built but ignores it. A second call for the
         ' same path returns the first summary even if customPrompt or asHtml differ.
