@@ -288,7 +288,7 @@ $"{{  ""role"": ""user"",   ""content"": [{{ ""type"": ""text"", ""text"": ""Ple
             Dim raw = Await resp.Content.ReadAsStringAsync().ConfigureAwait(False)
 
             If Not resp.IsSuccessStatusCode Then
-                Throw New Exception($"OpenAI error {(CInt(resp.StatusCode))}: {raw}")
+                Throw New Exception($"OpenAI error {CInt(resp.StatusCode)}: {raw}")
             End If
 
             ' Prefer output_text helper, fallback to first content block
@@ -395,7 +395,7 @@ $"{{  ""role"": ""user"",   ""content"": [{{ ""type"": ""text"", ""text"": ""Ple
             Dim resp = Await client.PostAsync(apiBaseUrl & "/responses", httpContent).ConfigureAwait(False)
             Dim raw = Await resp.Content.ReadAsStringAsync().ConfigureAwait(False)
             If Not resp.IsSuccessStatusCode Then
-                Throw New Exception($"OpenAI error {(CInt(resp.StatusCode))}: {raw}")
+                Throw New Exception($"OpenAI error {CInt(resp.StatusCode)}: {raw}")
             End If
 
             Dim json = JObject.Parse(raw)
